@@ -121,13 +121,13 @@ Public Class ModbusASCII
         Dim TempBuildArray() As Byte
         'Determine the length of the Modbus message based on the command type
         Select Case _CommandType
-            Case _CommandList.ForceSingleCoil, _CommandList.PresetSingleReg, _CommandList.ReadCoilStatus, _CommandList.ReadInputStatus, _CommandList.ReadHoldingReg, _CommandList.ReadInputReg, 7, _CommandList.ReturnQueryData
+            Case ModbusFunction.ForceSingleCoil, ModbusFunction.PreSetSingleRegister, ModbusFunction.ReadCoilStatus, ModbusFunction.ReadInputStatus, ModbusFunction.ReadHoldingRegisters, ModbusFunction.ReadInputRegisters, 7, ModbusFunction.Diagnostics
                 ' This gives 17 characters: ':' plus 7 bytes as 14 hex characters, plus CR LF.
                 MessageLength = 16
                 ' Seven binary bytes: address, command, four data bytes and the LRC in the last
                 ' slot.
                 ReDim TempBuildArray(6)
-            Case _CommandList.PresetMultipleRegs, _CommandList.ForceMultipleCoils
+            Case ModbusFunction.PresetMultipleRegisters, ModbusFunction.ForceMultipleCoils
                 ' With 2 registers, 18 + 8 = 26 gives 27 characters, matching ':' + 12 bytes x 2 +
                 ' CR LF.
                 MessageLength = 18 + 4 * _RegisterQuanity
@@ -142,19 +142,19 @@ Public Class ModbusASCII
         'Place the register number high and low byte, the register data high and low byte, the register quanity,
         'and the diagnostic code in the Modbus message
         Select Case _CommandType
-            Case _CommandList.ReadCoilStatus, _CommandList.ReadInputStatus, _CommandList.ReadHoldingReg, _CommandList.ReadInputReg
+            Case ModbusFunction.ReadCoilStatus, ModbusFunction.ReadInputStatus, ModbusFunction.ReadHoldingRegisters, ModbusFunction.ReadInputRegisters
                 TempBuildArray(ByteLocation.RegisterByteHigh) = Convert.ToByte(_Register \ 256)
                 TempBuildArray(ByteLocation.RegisterByteLow) = Convert.ToByte(_Register - _Register \ 256 * 256)
                 TempBuildArray(4) = Convert.ToByte(_RegisterQuanity \ 256)
                 TempBuildArray(5) = Convert.ToByte(_RegisterQuanity - _RegisterQuanity \ 256 * 256)
-            Case _CommandList.PresetSingleReg, _CommandList.ForceSingleCoil
+            Case ModbusFunction.PreSetSingleRegister, ModbusFunction.ForceSingleCoil
                 TempBuildArray(ByteLocation.RegisterByteHigh) = Convert.ToByte(_Register \ 256)
                 TempBuildArray(ByteLocation.RegisterByteLow) = Convert.ToByte(_Register - _Register \ 256 * 256)
                 ' Values must be 0 to 65535 here. Unlike the RTU builder, negatives are not
                 ' converted, and Convert.ToByte throws for them.
                 TempBuildArray(ByteLocation.WriteDataByteHigh) = Convert.ToByte(_WriteData(0) \ 256)
                 TempBuildArray(ByteLocation.WriteDataByteLow) = Convert.ToByte(_WriteData(0) - _WriteData(0) \ 256 * 256)
-            Case _CommandList.PresetMultipleRegs, _CommandList.ForceMultipleCoils
+            Case ModbusFunction.PresetMultipleRegisters, ModbusFunction.ForceMultipleCoils
                 TempBuildArray(ByteLocation.RegisterByteHigh) = Convert.ToByte(_Register \ 256)
                 TempBuildArray(ByteLocation.RegisterByteLow) = Convert.ToByte(_Register - _Register \ 256 * 256)
                 TempBuildArray(4) = Convert.ToByte(_RegisterQuanity \ 256)
@@ -165,7 +165,7 @@ Public Class ModbusASCII
                     TempBuildArray(RegisterIndex * 2 + 7) = Convert.ToByte(_WriteData(RegisterIndex) \ 256)
                     TempBuildArray(RegisterIndex * 2 + 8) = Convert.ToByte(_WriteData(RegisterIndex) - _WriteData(RegisterIndex) \ 256 * 256)
                 Next
-            Case _CommandList.ReturnQueryData
+            Case ModbusFunction.Diagnostics
                 TempBuildArray(2) = Convert.ToByte(_SubFunction \ 256)
                 TempBuildArray(3) = Convert.ToByte(_SubFunction - _SubFunction \ 256 * 256)
                 TempBuildArray(4) = Convert.ToByte(_WriteData(0) \ 256)
@@ -206,7 +206,7 @@ Public Class ModbusASCII
             ' Address 0 is a broadcast that no slave answers. The wait is short, NoResponse is
             ' preset and no TimeoutError is raised.
             ReceiveTimeout = 0.2
-            _TransactionSuccess = Transaction.NoResponse
+            _TransactionSuccess = TransactionSuccessError.NoResponseTimeoutError
         Else
             ' Replies to other addresses get a fixed one-second window for their first character.
             ReceiveTimeout = 1
@@ -215,7 +215,7 @@ Public Class ModbusASCII
         Scp.Open()
         'If the com port doesn't open report the error and exit the function
         If Scp.IsOpen <> PortOpen Then
-            _TransactionSuccess = Transaction.SerialPortError
+            _TransactionSuccess = TransactionSuccessError.SerialPortError
             _ErrorMessageText = Scp.SerialCommPortError
             Exit Sub
         End If
@@ -241,7 +241,7 @@ Public Class ModbusASCII
         Loop
         'If no bytes are received before a timeout period expires the report the timeout and set the transaction success flag
         If BytesReceived < 0 And _Address <> 0 Then
-            _TransactionSuccess = Transaction.TimeoutError
+            _TransactionSuccess = TransactionSuccessError.NoResponseTimeoutError
         End If
         'Close the serial port
         Scp.Close()
@@ -264,7 +264,7 @@ Public Class ModbusASCII
         'Check that the packet ends with the end of message characters ([CR] + [LF])
         If _ReceivedPacket(_ReceivedPacket.Length - 2) <> Asc(vbCr) Or _ReceivedPacket(_ReceivedPacket.Length - 1) <> Asc(vbLf) Then
             'If the end of message characters are missing then set the transaction success flag accordingly
-            _TransactionSuccess = Transaction.EndOfMessageError
+            _TransactionSuccess = TransactionSuccessError.IncompletePacketError
             Exit Sub
         End If
         'Convert the ASCII data to decimal data
@@ -288,13 +288,13 @@ Public Class ModbusASCII
         ' CRCError.
         If LRC = ConvertedData(UBound(ConvertedData)) Then
             If ConvertedData(ByteLocation.AddressByte) <> _Address Then
-                _TransactionSuccess = Transaction.AddressError
+                _TransactionSuccess = TransactionSuccessError.IncorrectAddressError
                 Exit Sub
             End If
             'If the function code in the packet is not an exception function code then decode the packet data
             If (ConvertedData(ByteLocation.CommandByte) And &H80) = 0 Then
                 Select Case ConvertedData(ByteLocation.CommandByte)
-                    Case _CommandList.ReadCoilStatus, _CommandList.ReadInputStatus
+                    Case ModbusFunction.ReadCoilStatus, ModbusFunction.ReadInputStatus
                         'Read the coil status in the packet
                         LastDataByte = Math.Min(CInt(ConvertedData(ByteLocation.ReadDataByteCount)) + ByteLocation.FirstReadDataByte - 1, UBound(ConvertedData) - 2)
                         For ByteIndex = ByteLocation.FirstReadDataByte To LastDataByte
@@ -302,7 +302,7 @@ Public Class ModbusASCII
                             _ReadData(DataIndex) = ConvertedData(ByteIndex)
                             DataIndex += 1
                         Next
-                    Case _CommandList.ReadHoldingReg, _CommandList.ReadInputReg
+                    Case ModbusFunction.ReadHoldingRegisters, ModbusFunction.ReadInputRegisters
                         'Read the holding register status in the packet
                         LastDataByte = Math.Min(CInt(ConvertedData(ByteLocation.ReadDataByteCount)) + ByteLocation.FirstReadDataByte - 1, UBound(ConvertedData) - 2)
                         For ByteIndex = ByteLocation.FirstReadDataByte To LastDataByte - 1 Step 2
@@ -313,27 +313,27 @@ Public Class ModbusASCII
                             End If
                             DataIndex += 1
                         Next
-                    Case _CommandList.ForceSingleCoil, _CommandList.PresetSingleReg
+                    Case ModbusFunction.ForceSingleCoil, ModbusFunction.PreSetSingleRegister
                         'Read the register number and data value in the packet
                         _WriteResponse = ConvertedData(ByteLocation.WriteDataByteHigh) * 256 + ConvertedData(ByteLocation.WriteDataByteLow)
                         If _WriteResponse > 32767 Then
                             _WriteResponse = _WriteResponse - 65536
                         End If
-                    Case _CommandList.PresetMultipleRegs, _CommandList.ForceMultipleCoils
+                    Case ModbusFunction.PresetMultipleRegisters, ModbusFunction.ForceMultipleCoils
                         'Read the register number and number of registers written
                         _WriteResponse = ConvertedData(ByteLocation.WriteDataByteHigh) * 256 + ConvertedData(ByteLocation.WriteDataByteLow)
-                    Case _CommandList.ReturnQueryData
+                    Case ModbusFunction.Diagnostics
                         'Read the diagnostic code returned
                         _DiagnosticResponse = ConvertedData(ByteLocation.WriteDataByteHigh) * 256 + ConvertedData(ByteLocation.WriteDataByteLow)
                 End Select
             Else
                 'If the command byte was an exception byte then read the error code and set the transaction success flag accordingly
                 _ExceptionResponse = ConvertedData(ByteLocation.ExceptionByte)
-                _TransactionSuccess = Transaction.ExceptionError
+                _TransactionSuccess = TransactionSuccessError.ExceptionError
             End If
         Else
             'If the LRC values don't match then set the transaction success flag accordingly
-            _TransactionSuccess = Transaction.CRCError
+            _TransactionSuccess = TransactionSuccessError.CrcError
         End If
     End Sub
     ''' <summary>

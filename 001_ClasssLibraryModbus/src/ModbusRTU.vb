@@ -121,11 +121,11 @@ Public Class ModbusRTU
         Dim CRCBytes(1) As Byte
         'Determine the length of the Modbus message based on the command type
         Select Case _CommandType
-            Case _CommandList.ForceSingleCoil, _CommandList.PresetSingleReg, _CommandList.ReadCoilStatus, _CommandList.ReadInputStatus, _CommandList.ReadHoldingReg, _CommandList.ReadInputReg, 7, _CommandList.ReturnQueryData
+            Case ModbusFunction.ForceSingleCoil, ModbusFunction.PreSetSingleRegister, ModbusFunction.ReadCoilStatus, ModbusFunction.ReadInputStatus, ModbusFunction.ReadHoldingRegisters, ModbusFunction.ReadInputRegisters, 7, ModbusFunction.Diagnostics
                 ' ReDim takes an upper bound, so 7 gives 8 bytes: address, command, four data
                 ' bytes and two CRC bytes.
                 MessageLength = 7
-            Case _CommandList.ForceMultipleCoils, _CommandList.PresetMultipleRegs
+            Case ModbusFunction.ForceMultipleCoils, ModbusFunction.PresetMultipleRegisters
                 ' With 2 registers, 8 + 4 = 12 gives 13 bytes: address, command, register,
                 ' quantity, count byte, 4 data bytes and the CRC.
                 MessageLength = 8 + 2 * _RegisterQuanity
@@ -141,14 +141,14 @@ Public Class ModbusRTU
         'Place the register number high and low byte, the register data high and low byte, the register quanity,
         'and the diagnostic code in the Modbus message
         Select Case _CommandType
-            Case _CommandList.ReadCoilStatus, _CommandList.ReadInputStatus, _CommandList.ReadHoldingReg, _CommandList.ReadInputReg
+            Case ModbusFunction.ReadCoilStatus, ModbusFunction.ReadInputStatus, ModbusFunction.ReadHoldingRegisters, ModbusFunction.ReadInputRegisters
                 ' The register and quantity must be 0 to 65535, or Convert.ToByte throws. The low
                 ' byte is the value less its high part, so 300 gives 1 and 44.
                 _TransmittedPacket(ByteLocation.RegisterByteHigh) = Convert.ToByte(_Register \ 256)
                 _TransmittedPacket(ByteLocation.RegisterByteLow) = Convert.ToByte(_Register - _Register \ 256 * 256)
                 _TransmittedPacket(4) = Convert.ToByte(_RegisterQuanity \ 256)
                 _TransmittedPacket(5) = Convert.ToByte(_RegisterQuanity - _RegisterQuanity \ 256 * 256)
-            Case _CommandList.PresetSingleReg, _CommandList.ForceSingleCoil
+            Case ModbusFunction.PreSetSingleRegister, ModbusFunction.ForceSingleCoil
                 _TransmittedPacket(ByteLocation.RegisterByteHigh) = Convert.ToByte(_Register \ 256)
                 _TransmittedPacket(ByteLocation.RegisterByteLow) = Convert.ToByte(_Register - _Register \ 256 * 256)
                 ' A negative value becomes its unsigned 16-bit form, so -1 is sent as FF FF. The
@@ -158,7 +158,7 @@ Public Class ModbusRTU
                 End If
                 _TransmittedPacket(ByteLocation.WriteDataByteHigh) = Convert.ToByte(_WriteData(0) \ 256)
                 _TransmittedPacket(ByteLocation.WriteDataByteLow) = Convert.ToByte(_WriteData(0) - _WriteData(0) \ 256 * 256)
-            Case _CommandList.ForceMultipleCoils, _CommandList.PresetMultipleRegs
+            Case ModbusFunction.ForceMultipleCoils, ModbusFunction.PresetMultipleRegisters
                 _TransmittedPacket(ByteLocation.RegisterByteHigh) = Convert.ToByte(_Register \ 256)
                 _TransmittedPacket(ByteLocation.RegisterByteLow) = Convert.ToByte(_Register - _Register \ 256 * 256)
                 _TransmittedPacket(4) = Convert.ToByte(_RegisterQuanity \ 256)
@@ -172,7 +172,7 @@ Public Class ModbusRTU
                     _TransmittedPacket(RegisterIndex * 2 + 7) = Convert.ToByte(_WriteData(RegisterIndex) \ 256)
                     _TransmittedPacket(RegisterIndex * 2 + 8) = Convert.ToByte(_WriteData(RegisterIndex) - _WriteData(RegisterIndex) \ 256 * 256)
                 Next
-            Case _CommandList.ReturnQueryData
+            Case ModbusFunction.Diagnostics
                 _TransmittedPacket(2) = Convert.ToByte(_SubFunction \ 256)
                 _TransmittedPacket(3) = Convert.ToByte(_SubFunction - _SubFunction \ 256 * 256)
                 If _WriteData(0) < 0 Then
@@ -207,7 +207,7 @@ Public Class ModbusRTU
             ' Address 0 is a broadcast that no slave answers. The wait is kept short and
             ' NoResponse is preset, so no TimeoutError is raised for it.
             ReceiveTimeout = 0.2
-            _TransactionSuccess = Transaction.NoResponse
+            _TransactionSuccess = TransactionSuccessError.NoResponseTimeoutError
         Else
             ReceiveTimeout = _ResponseTimeout
         End If
@@ -217,7 +217,7 @@ Public Class ModbusRTU
 
         'If the com port doesn't open report the error and exit the function
         If Scp.IsOpen <> PortOpen Then
-            _TransactionSuccess = Transaction.SerialPortError
+            _TransactionSuccess = TransactionSuccessError.SerialPortError
             _ErrorMessageText = Scp.SerialCommPortError
             Exit Sub
         End If
@@ -266,7 +266,7 @@ Public Class ModbusRTU
         If BytesReceived < 0 And _Address <> 0 Then
             ' With nothing received, BytesReceived stays -1 and the resize below leaves an empty
             ' array.
-            _TransactionSuccess = Transaction.TimeoutError
+            _TransactionSuccess = TransactionSuccessError.NoResponseTimeoutError
         End If
 
         'Resize the array to the number of received data elements
@@ -301,7 +301,7 @@ Public Class ModbusRTU
             'If the CRC values are equal then compare the slave address in the packet with the sent slave address
             'and set the appropriate transaction success flag
             If _ReceivedPacket(ByteLocation.AddressByte) <> _Address Then
-                _TransactionSuccess = Transaction.AddressError
+                _TransactionSuccess = TransactionSuccessError.IncorrectAddressError
                 Exit Sub
             End If
 
@@ -310,7 +310,7 @@ Public Class ModbusRTU
 
                 'Decode the data based on the function code
                 Select Case _ReceivedPacket(ByteLocation.CommandByte)
-                    Case _CommandList.ReadCoilStatus, _CommandList.ReadInputStatus
+                    Case ModbusFunction.ReadCoilStatus, ModbusFunction.ReadInputStatus
                         'Read the coil status in the packet
                         LastDataByte = Math.Min(CInt(_ReceivedPacket(ByteLocation.ReadDataByteCount)) + ByteLocation.FirstReadDataByte - 1, UBound(_ReceivedPacket) - 2)
                         For ByteIndex = ByteLocation.FirstReadDataByte To LastDataByte
@@ -319,7 +319,7 @@ Public Class ModbusRTU
                             _ReadData(DataIndex) = _ReceivedPacket(ByteIndex)
                             DataIndex = DataIndex + 1
                         Next
-                    Case _CommandList.ReadHoldingReg, _CommandList.ReadInputReg
+                    Case ModbusFunction.ReadHoldingRegisters, ModbusFunction.ReadInputRegisters
                         'Read the holding register status in the packet
                         LastDataByte = Math.Min(CInt(_ReceivedPacket(ByteLocation.ReadDataByteCount)) + ByteLocation.FirstReadDataByte - 1, UBound(_ReceivedPacket) - 2)
                         ' Registers are read as big-endian pairs, so count 4 gives bytes 3-4 and
@@ -333,27 +333,27 @@ Public Class ModbusRTU
                             End If
                             DataIndex = DataIndex + 1
                         Next
-                    Case _CommandList.ForceSingleCoil, _CommandList.PresetSingleReg
+                    Case ModbusFunction.ForceSingleCoil, ModbusFunction.PreSetSingleRegister
                         'Read the register number and data value in the packet
                         _WriteResponse = _ReceivedPacket(ByteLocation.WriteDataByteHigh) * 256 + _ReceivedPacket(ByteLocation.WriteDataByteLow)
                         If _WriteResponse > 32767 Then
                             _WriteResponse = _WriteResponse - 65536
                         End If
-                    Case _CommandList.PresetMultipleRegs, _CommandList.ForceMultipleCoils
+                    Case ModbusFunction.PresetMultipleRegisters, ModbusFunction.ForceMultipleCoils
                         'Read the register number and number of registers written
                         _WriteResponse = _ReceivedPacket(ByteLocation.WriteDataByteHigh) * 256 + _ReceivedPacket(ByteLocation.WriteDataByteLow)
-                    Case _CommandList.ReturnQueryData
+                    Case ModbusFunction.Diagnostics
                         'Read the diagnostic code returned
                         _DiagnosticResponse = _ReceivedPacket(ByteLocation.WriteDataByteHigh) * 256 + _ReceivedPacket(ByteLocation.WriteDataByteLow)
                 End Select
             Else
                 'If the command byte was an exception byte then read the error code and set the transaction success flag accordingly
                 _ExceptionResponse = _ReceivedPacket(ByteLocation.ExceptionByte)
-                _TransactionSuccess = Transaction.ExceptionError
+                _TransactionSuccess = TransactionSuccessError.ExceptionError
             End If
         Else
             'If the CRC values don't match then set the transaction success flag accordingly
-            _TransactionSuccess = Transaction.CRCError
+            _TransactionSuccess = TransactionSuccessError.CrcError
         End If
 
     End Sub
