@@ -144,32 +144,32 @@ Public Class ModbusASCII
         Select Case _CommandType
             Case ModbusFunction.ReadCoilStatus, ModbusFunction.ReadInputStatus, ModbusFunction.ReadHoldingRegisters, ModbusFunction.ReadInputRegisters
                 TempBuildArray(ByteLocation.RegisterByteHigh) = Convert.ToByte(_Register \ 256)
-                TempBuildArray(ByteLocation.RegisterByteLow) = Convert.ToByte(_Register - _Register \ 256 * 256)
+                TempBuildArray(ByteLocation.RegisterByteLow) = Convert.ToByte(_Register - (_Register \ 256) * 256)
                 TempBuildArray(4) = Convert.ToByte(_RegisterQuanity \ 256)
-                TempBuildArray(5) = Convert.ToByte(_RegisterQuanity - _RegisterQuanity \ 256 * 256)
+                TempBuildArray(5) = Convert.ToByte(_RegisterQuanity - (_RegisterQuanity \ 256) * 256)
             Case ModbusFunction.PreSetSingleRegister, ModbusFunction.ForceSingleCoil
                 TempBuildArray(ByteLocation.RegisterByteHigh) = Convert.ToByte(_Register \ 256)
-                TempBuildArray(ByteLocation.RegisterByteLow) = Convert.ToByte(_Register - _Register \ 256 * 256)
+                TempBuildArray(ByteLocation.RegisterByteLow) = Convert.ToByte(_Register - (_Register \ 256) * 256)
                 ' Values must be 0 to 65535 here. Unlike the RTU builder, negatives are not
                 ' converted, and Convert.ToByte throws for them.
                 TempBuildArray(ByteLocation.WriteDataByteHigh) = Convert.ToByte(_WriteData(0) \ 256)
-                TempBuildArray(ByteLocation.WriteDataByteLow) = Convert.ToByte(_WriteData(0) - _WriteData(0) \ 256 * 256)
+                TempBuildArray(ByteLocation.WriteDataByteLow) = Convert.ToByte(_WriteData(0) - (_WriteData(0) \ 256) * 256)
             Case ModbusFunction.PresetMultipleRegisters, ModbusFunction.ForceMultipleCoils
                 TempBuildArray(ByteLocation.RegisterByteHigh) = Convert.ToByte(_Register \ 256)
-                TempBuildArray(ByteLocation.RegisterByteLow) = Convert.ToByte(_Register - _Register \ 256 * 256)
+                TempBuildArray(ByteLocation.RegisterByteLow) = Convert.ToByte(_Register - (_Register \ 256) * 256)
                 TempBuildArray(4) = Convert.ToByte(_RegisterQuanity \ 256)
-                TempBuildArray(5) = Convert.ToByte(_RegisterQuanity - _RegisterQuanity \ 256 * 256)
+                TempBuildArray(5) = Convert.ToByte(_RegisterQuanity - (_RegisterQuanity \ 256) * 256)
                 ' The byte count is twice the quantity. Convert.ToByte throws above 127 registers.
                 TempBuildArray(6) = Convert.ToByte(_RegisterQuanity * 2)
                 For RegisterIndex = 0 To _RegisterQuanity - 1
                     TempBuildArray(RegisterIndex * 2 + 7) = Convert.ToByte(_WriteData(RegisterIndex) \ 256)
-                    TempBuildArray(RegisterIndex * 2 + 8) = Convert.ToByte(_WriteData(RegisterIndex) - _WriteData(RegisterIndex) \ 256 * 256)
+                    TempBuildArray(RegisterIndex * 2 + 8) = Convert.ToByte(_WriteData(RegisterIndex) - (_WriteData(RegisterIndex) \ 256) * 256)
                 Next
             Case ModbusFunction.Diagnostics
                 TempBuildArray(2) = Convert.ToByte(_SubFunction \ 256)
-                TempBuildArray(3) = Convert.ToByte(_SubFunction - _SubFunction \ 256 * 256)
+                TempBuildArray(3) = Convert.ToByte(_SubFunction - (_SubFunction \ 256) * 256)
                 TempBuildArray(4) = Convert.ToByte(_WriteData(0) \ 256)
-                TempBuildArray(5) = Convert.ToByte(_WriteData(0) - _WriteData(0) \ 256 * 256)
+                TempBuildArray(5) = Convert.ToByte(_WriteData(0) - (_WriteData(0) \ 256) * 256)
         End Select
         'Compute the LRC value and add the LRC to the transmitted Modbus packet
         TempBuildArray(TempBuildArray.Length - 1) = CalculateLRC(TempBuildArray)
@@ -390,11 +390,11 @@ Public Class ModbusASCII
                 TempStr = HexByte(tempByte)
                 Return CByte(Asc(Mid(TempStr, 2, 1)))
             Case Character2.HighByte
-                tempByte = Convert.ToByte(character - character \ 256 * 256)
+                tempByte = Convert.ToByte(character - (character \ 256) * 256)
                 TempStr = HexByte(tempByte)
                 Return CByte(Asc(Mid(TempStr, 1, 1)))
             Case Character2.LowByte
-                tempByte = Convert.ToByte(character - character \ 256 * 256)
+                tempByte = Convert.ToByte(character - (character \ 256) * 256)
                 TempStr = HexByte(tempByte)
                 Return CByte(Asc(Mid(TempStr, 2, 1)))
         End Select

@@ -145,24 +145,24 @@ Public Class ModbusRTU
                 ' The register and quantity must be 0 to 65535, or Convert.ToByte throws. The low
                 ' byte is the value less its high part, so 300 gives 1 and 44.
                 _TransmittedPacket(ByteLocation.RegisterByteHigh) = Convert.ToByte(_Register \ 256)
-                _TransmittedPacket(ByteLocation.RegisterByteLow) = Convert.ToByte(_Register - _Register \ 256 * 256)
+                _TransmittedPacket(ByteLocation.RegisterByteLow) = Convert.ToByte(_Register - (_Register \ 256) * 256)
                 _TransmittedPacket(4) = Convert.ToByte(_RegisterQuanity \ 256)
-                _TransmittedPacket(5) = Convert.ToByte(_RegisterQuanity - _RegisterQuanity \ 256 * 256)
+                _TransmittedPacket(5) = Convert.ToByte(_RegisterQuanity - (_RegisterQuanity \ 256) * 256)
             Case ModbusFunction.PreSetSingleRegister, ModbusFunction.ForceSingleCoil
                 _TransmittedPacket(ByteLocation.RegisterByteHigh) = Convert.ToByte(_Register \ 256)
-                _TransmittedPacket(ByteLocation.RegisterByteLow) = Convert.ToByte(_Register - _Register \ 256 * 256)
+                _TransmittedPacket(ByteLocation.RegisterByteLow) = Convert.ToByte(_Register - (_Register \ 256) * 256)
                 ' A negative value becomes its unsigned 16-bit form, so -1 is sent as FF FF. The
                 ' converted value is written back into _WriteData.
                 If _WriteData(0) < 0 Then
                     _WriteData(0) = _WriteData(0) + 65536
                 End If
                 _TransmittedPacket(ByteLocation.WriteDataByteHigh) = Convert.ToByte(_WriteData(0) \ 256)
-                _TransmittedPacket(ByteLocation.WriteDataByteLow) = Convert.ToByte(_WriteData(0) - _WriteData(0) \ 256 * 256)
+                _TransmittedPacket(ByteLocation.WriteDataByteLow) = Convert.ToByte(_WriteData(0) - (_WriteData(0) \ 256) * 256)
             Case ModbusFunction.ForceMultipleCoils, ModbusFunction.PresetMultipleRegisters
                 _TransmittedPacket(ByteLocation.RegisterByteHigh) = Convert.ToByte(_Register \ 256)
-                _TransmittedPacket(ByteLocation.RegisterByteLow) = Convert.ToByte(_Register - _Register \ 256 * 256)
+                _TransmittedPacket(ByteLocation.RegisterByteLow) = Convert.ToByte(_Register - (_Register \ 256) * 256)
                 _TransmittedPacket(4) = Convert.ToByte(_RegisterQuanity \ 256)
-                _TransmittedPacket(5) = Convert.ToByte(_RegisterQuanity - _RegisterQuanity \ 256 * 256)
+                _TransmittedPacket(5) = Convert.ToByte(_RegisterQuanity - (_RegisterQuanity \ 256) * 256)
                 ' The byte count is twice the quantity. Convert.ToByte throws above 127 registers.
                 _TransmittedPacket(6) = Convert.ToByte(_RegisterQuanity * 2)
                 For RegisterIndex = 0 To _RegisterQuanity - 1
@@ -170,16 +170,16 @@ Public Class ModbusRTU
                         _WriteData(RegisterIndex) = _WriteData(RegisterIndex) + 65536
                     End If
                     _TransmittedPacket(RegisterIndex * 2 + 7) = Convert.ToByte(_WriteData(RegisterIndex) \ 256)
-                    _TransmittedPacket(RegisterIndex * 2 + 8) = Convert.ToByte(_WriteData(RegisterIndex) - _WriteData(RegisterIndex) \ 256 * 256)
+                    _TransmittedPacket(RegisterIndex * 2 + 8) = Convert.ToByte(_WriteData(RegisterIndex) - (_WriteData(RegisterIndex) \ 256) * 256)
                 Next
             Case ModbusFunction.Diagnostics
                 _TransmittedPacket(2) = Convert.ToByte(_SubFunction \ 256)
-                _TransmittedPacket(3) = Convert.ToByte(_SubFunction - _SubFunction \ 256 * 256)
+                _TransmittedPacket(3) = Convert.ToByte(_SubFunction - (_SubFunction \ 256) * 256)
                 If _WriteData(0) < 0 Then
                     _WriteData(0) = _WriteData(0) + 65536
                 End If
                 _TransmittedPacket(4) = Convert.ToByte(_WriteData(0) \ 256)
-                _TransmittedPacket(5) = Convert.ToByte(_WriteData(0) - _WriteData(0) \ 256 * 256)
+                _TransmittedPacket(5) = Convert.ToByte(_WriteData(0) - (_WriteData(0) \ 256) * 256)
         End Select
 
         'Compute the CRC value and add the CRC to the transmitted Modbus packet
@@ -417,7 +417,7 @@ Public Class ModbusRTU
         'Parce the CRC low and high bytes
         CRCBytes(1) = CRCWord \ 256
         ' Low byte, the same as CRCWord Mod 256.
-        CRCBytes(0) = CRCWord - CRCWord \ 256 * 256
+        CRCBytes(0) = CRCWord - (CRCWord \ 256) * 256
 
         'Return the CRC low and high bytes
         Return CRCBytes
