@@ -1,38 +1,7 @@
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
-
-''' <summary>
-''' Write a holding register with function 6, then read it and its neighbours with function 3,
-''' against the stand-in device, as the form does on each protocol.
-''' </summary>
 Public Class RegisterTests
-    Friend Shared Function Rtu() As ClasssLibraryModbus.ModbusRTU
-        Dim Comms As New ClasssLibraryModbus.ModbusRTU
-        Comms.Port = 1
-        Comms.Baud = 19200
-        Comms.Databits = 8
-        Comms.Parity = 0
-        Comms.Address = 1
-        Return Comms
-    End Function
-
-    Friend Shared Function Ascii() As ClasssLibraryModbus.ModbusASCII
-        Dim Comms As New ClasssLibraryModbus.ModbusASCII
-        Comms.Port = 2
-        Comms.Baud = 19200
-        Comms.Databits = 8
-        Comms.Parity = 0
-        Comms.Address = 1
-        Return Comms
-    End Function
-
-    Friend Shared Function Tcp() As ClasssLibraryModbus.ModbusTCP
-        Dim Comms As New ClasssLibraryModbus.ModbusTCP
-        Comms.IpAddress = "127.0.0.1"
-        Comms.Address = 1
-        Return Comms
-    End Function
-
-    Private Shared Sub WriteThenRead(ByVal Comms As ClasssLibraryModbus.Modbus)
+    <Theory, InlineData("RTU"), InlineData("ASCII"), InlineData("TCP")>
+    Public Sub WritesRegisterThenReadsItWithNeighbours(ByVal Protocol As String)
+        Dim Comms = Connect(Protocol)
         Comms.Register = 11
         Comms.WriteData = New Integer() {300}
         Assert.Equal(0, CInt(Comms.ModbusTransaction(6)))
@@ -43,18 +12,27 @@ Public Class RegisterTests
         Assert.Equal(New Integer() {0, 300, 0}, Comms.ReadData)
     End Sub
 
-    <Fact>
-    Public Sub RtuWritesAndReadsRegisters()
-        WriteThenRead(Rtu())
+    <Theory, InlineData("RTU"), InlineData("ASCII"), InlineData("TCP")>
+    Public Sub ReadsInputRegisters(ByVal Protocol As String)
+        Dim Comms = Connect(Protocol)
+        Comms.Register = 5
+        Comms.RegisterQuanity = 3
+        Assert.Equal(0, CInt(Comms.ModbusTransaction(4)))
+        Assert.Equal(New Integer() {1035, 1042, 1049}, Comms.ReadData)
     End Sub
 
-    <Fact>
-    Public Sub AsciiWritesAndReadsRegisters()
-        WriteThenRead(Ascii())
-    End Sub
-
-    <Fact>
-    Public Sub TcpWritesAndReadsRegisters()
-        WriteThenRead(Tcp())
+    ''' <summary>
+    ''' Only RTU sends a negative value, as its 16-bit form, and reads it back signed.
+    ''' </summary>
+    <Theory, InlineData("RTU", -2), InlineData("ASCII", 2), InlineData("TCP", 2)>
+    Public Sub PresetsMultipleRegisters(ByVal Protocol As String, ByVal First As Integer)
+        Dim Comms = Connect(Protocol)
+        Comms.Register = 30
+        Comms.RegisterQuanity = 2
+        Comms.WriteData = New Integer() {First, 500}
+        Assert.Equal(0, CInt(Comms.ModbusTransaction(16)))
+        Assert.Equal(2, Comms.WriteResponse)
+        Assert.Equal(0, CInt(Comms.ModbusTransaction(3)))
+        Assert.Equal(New Integer() {First, 500}, Comms.ReadData)
     End Sub
 End Class

@@ -208,8 +208,8 @@ Public Class ModbusASCII
             ReceiveTimeout = 0.2
             _TransactionSuccess = TransactionSuccessError.NoResponseTimeoutError
         Else
-            ' Replies to other addresses get a fixed one-second window for their first character.
-            ReceiveTimeout = 1
+            ' Replies to other addresses get ResponseTimeout seconds for their first character.
+            ReceiveTimeout = _ResponseTimeout
         End If
         'Open the com port
         Scp.Open()

@@ -22,7 +22,7 @@ Public Class ModbusTCP
         WriteDataByteCount = 9
         WriteDataByteHigh = 10
         WriteDataByteLow = 11
-        ExceptionByte = 10
+        ExceptionByte = 8
     End Enum
 
     ' Class Fields ---------------------------------------------------

@@ -1,0 +1,50 @@
+Public Class StatusTests
+    <Theory, InlineData("RTU"), InlineData("ASCII"), InlineData("TCP")>
+    Public Sub ReadBeyondDeviceGivesExceptionReply(ByVal Protocol As String)
+        Dim Comms = Connect(Protocol)
+        Comms.Register = 200
+        Comms.RegisterQuanity = 1
+        Assert.Equal(3, CInt(Comms.ModbusTransaction(3)))
+        Assert.Equal(2, CInt(Comms.ExceptionResponse))
+    End Sub
+
+    ''' <summary>
+    ''' A broadcast waits less than the response timeout, as no reply comes.
+    ''' </summary>
+    <Theory, InlineData("RTU"), InlineData("ASCII")>
+    Public Sub BroadcastGetsNoReplyButIsWritten(ByVal Protocol As String)
+        Dim Comms As Object = Connect(Protocol)
+        Comms.Address = 0
+        Comms.Register = 40
+        Comms.WriteData = New Integer() {4321}
+        Dim Watch = Diagnostics.Stopwatch.StartNew()
+        Assert.Equal(1, CInt(Comms.ModbusTransaction(6)))
+        Assert.True(Watch.Elapsed.TotalSeconds < Comms.ResponseTimeout)
+        Comms.Address = 1
+        Comms.RegisterQuanity = 1
+        Assert.Equal(0, CInt(Comms.ModbusTransaction(3)))
+        Assert.Equal(New Integer() {4321}, Comms.ReadData)
+    End Sub
+
+    <Fact>
+    Public Sub TcpWithNothingListeningGivesConnectionError()
+        Dim Comms As New ClasssLibraryModbus.ModbusTCP
+        Comms.IpAddress = "127.0.0.2"
+        Comms.Address = 1
+        Comms.Register = 0
+        Comms.RegisterQuanity = 1
+        Assert.Equal(6, CInt(Comms.ModbusTransaction(3)))
+        Assert.NotEmpty(Comms.ErrorMessageText)
+    End Sub
+
+    <Fact>
+    Public Sub MissingSerialPortGivesSerialPortError()
+        Dim Comms As New ClasssLibraryModbus.ModbusASCII
+        Comms.Port = 9
+        Comms.Address = 1
+        Comms.Register = 0
+        Comms.RegisterQuanity = 1
+        Assert.Equal(7, CInt(Comms.ModbusTransaction(3)))
+        Assert.NotEmpty(Comms.ErrorMessageText)
+    End Sub
+End Class
