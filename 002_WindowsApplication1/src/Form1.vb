@@ -71,7 +71,7 @@ Public Class Form1
                         TranPacket = Comms1.TransmittedPacket
                         ReDim RecvPacket(Comms1.ReceivedPacket.Length - 1)
                         RecvPacket = Comms1.ReceivedPacket
-                        If TranPacket Is RecvPacket Then
+                        If TranPacket.SequenceEqual(RecvPacket) Then
                             tbReceivedData.Text = "Write Successful"
                         End If
                     Case 3
@@ -99,7 +99,7 @@ Public Class Form1
                         TranPacket = Comms2.TransmittedPacket
                         ReDim RecvPacket(Comms2.ReceivedPacket.Length - 1)
                         RecvPacket = Comms2.ReceivedPacket
-                        If TranPacket Is RecvPacket Then
+                        If TranPacket.SequenceEqual(RecvPacket) Then
                             tbReceivedData.Text = "Write Successful"
                         End If
                     Case 3
@@ -130,7 +130,7 @@ Public Class Form1
                         TranPacket = Comms3.TransmittedPacket
                         ReDim RecvPacket(Comms3.ReceivedPacket.Length - 1)
                         RecvPacket = Comms3.ReceivedPacket
-                        If TranPacket Is RecvPacket Then
+                        If TranPacket.SequenceEqual(RecvPacket) Then
                             tbReceivedData.Text = "Write Successful"
                         End If
                     Case 3
@@ -280,12 +280,12 @@ Public Class Form1
     End Sub
 
     ''' <summary>
-    ''' Copies port, baud, data bits and parity into the serial protocol object for the checked
+    ''' Copies port, baud, data bits, parity and stop bits into the serial protocol object for the checked
     ''' radio button. CInt accepts numeric text such as "19200" and throws InvalidCastException for
     ''' text that is not numeric. The TCP case takes no settings here because its address is set on
     ''' each transaction.
     ''' </summary>
-    Private Sub ButtonSaveSCPSettings_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ButtonSaveSCPSettings_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonSaveSCPSettings.Click
         Select Case True
             Case RadioButtonASCII.Checked
                 With Comms1
@@ -293,6 +293,7 @@ Public Class Form1
                     .Baud = CInt(tbBaud.Text)
                     .Databits = CInt(tbDataBits.Text)
                     .Parity = CInt(tbParity.Text)
+                    .Stopbits = CInt(tbStopBits.Text)
                 End With
             Case RadioButtonRTU.Checked
                 With Comms2
@@ -300,6 +301,7 @@ Public Class Form1
                     .Baud = CInt(tbBaud.Text)
                     .Databits = CInt(tbDataBits.Text)
                     .Parity = CInt(tbParity.Text)
+                    .Stopbits = CInt(tbStopBits.Text)
                 End With
             Case RadioButtonTCP.Checked
 
