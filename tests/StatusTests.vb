@@ -28,9 +28,8 @@ Public Class StatusTests
 
     <Fact>
     Public Sub TcpWithNothingListeningGivesConnectionError()
-        Dim Comms As New ClasssLibraryModbus.ModbusTCP
+        Dim Comms As Object = Connect("TCP")
         Comms.IpAddress = "127.0.0.2"
-        Comms.Address = 1
         Comms.Register = 0
         Comms.RegisterQuanity = 1
         Assert.Equal(6, CInt(Comms.ModbusTransaction(3)))
@@ -39,9 +38,8 @@ Public Class StatusTests
 
     <Fact>
     Public Sub MissingSerialPortGivesSerialPortError()
-        Dim Comms As New ClasssLibraryModbus.ModbusASCII
+        Dim Comms As Object = Connect("ASCII")
         Comms.Port = 9
-        Comms.Address = 1
         Comms.Register = 0
         Comms.RegisterQuanity = 1
         Assert.Equal(7, CInt(Comms.ModbusTransaction(3)))
