@@ -4,7 +4,7 @@
     modbus_slave.py rtu|ascii DEVICE    on a serial device, 19200 baud, 8 data bits, no parity
     modbus_slave.py tcp                 on 127.0.0.1 port 502
 
-It holds 100 coils, discrete inputs, holding and input registers from address 0. Coils and
+It holds 200 coils, discrete inputs, holding and input registers from address 0. Coils and
 holding registers start at 0, input register N holds 1000 + 7 * N and discrete inputs are on at
 odd addresses. On a serial line unit 0 is a broadcast that gets no reply.
 """
@@ -14,7 +14,7 @@ from pymodbus.datastore import ModbusSequentialDataBlock, ModbusServerContext, M
 from pymodbus.server import StartSerialServer, StartTcpServer
 from pymodbus.transaction import ModbusAsciiFramer, ModbusRtuFramer
 
-SIZE = 100
+SIZE = 200
 
 device = ModbusSlaveContext(
     co=ModbusSequentialDataBlock(0, [0] * SIZE),

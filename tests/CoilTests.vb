@@ -26,4 +26,20 @@ Public Class CoilTests
         Assert.Equal(0, CInt(Comms.ModbusTransaction(1)))
         Assert.Equal(New Integer() {16}, Comms.ReadData)
     End Sub
+
+    ''' <summary>
+    ''' WriteData holds the coils packed, one entry per byte, as coil reads return them.
+    ''' </summary>
+    <Theory, InlineData("RTU"), InlineData("ASCII"), InlineData("TCP")>
+    Public Sub ForcesMultipleCoilsThenReadsThem(ByVal Protocol As String)
+        Dim Comms = Connect(Protocol)
+        Comms.Register = 40
+        Comms.RegisterQuanity = 10
+        Comms.WriteData = New Integer() {&HB, &H2}
+        Assert.Equal(0, CInt(Comms.ModbusTransaction(15)))
+        Assert.Equal(10, Comms.WriteResponse)
+        Comms.RegisterQuanity = 16
+        Assert.Equal(0, CInt(Comms.ModbusTransaction(1)))
+        Assert.Equal(New Integer() {&HB, &H2}, Comms.ReadData)
+    End Sub
 End Class

@@ -35,4 +35,20 @@ Public Class RegisterTests
         Assert.Equal(0, CInt(Comms.ModbusTransaction(3)))
         Assert.Equal(New Integer() {First, 500}, Comms.ReadData)
     End Sub
+
+    ''' <summary>
+    ''' 123 registers, the most that one preset carries, make frames longer than 255 bytes.
+    ''' </summary>
+    <Theory, InlineData("ASCII"), InlineData("TCP")>
+    Public Sub PresetsLargestRegisterBlock(ByVal Protocol As String)
+        Dim Comms = Connect(Protocol)
+        Dim Values = Enumerable.Range(1, 123).ToArray()
+        Comms.Register = 60
+        Comms.RegisterQuanity = 123
+        Comms.WriteData = Values
+        Assert.Equal(0, CInt(Comms.ModbusTransaction(16)))
+        Assert.Equal(123, Comms.WriteResponse)
+        Assert.Equal(0, CInt(Comms.ModbusTransaction(3)))
+        Assert.Equal(Values, Comms.ReadData)
+    End Sub
 End Class

@@ -80,6 +80,15 @@ Public MustInherit Class Modbus
         Return Time
     End Function
 
+    ''' <summary>
+    ''' Data bytes in a multiple write: two per register, or the coils packed eight to a byte, one
+    ''' WriteData entry per byte as coil reads return them.
+    ''' </summary>
+    Protected Function WriteByteCount() As Integer
+        If _CommandType = ModbusFunction.ForceMultipleCoils Then Return (_RegisterQuanity + 7) \ 8
+        Return 2 * _RegisterQuanity
+    End Function
+
     Public Property Address() As Integer
         Get
             Return _Address

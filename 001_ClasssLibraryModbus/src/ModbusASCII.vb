@@ -117,7 +117,7 @@ Public Class ModbusASCII
     Protected Overrides Sub BuildModbusMessage()
         Dim RegisterIndex As Integer
         Dim PacketLocation As Integer = 0
-        Dim MessageLength As Byte
+        Dim MessageLength As Integer
         Dim TempBuildArray() As Byte
         'Determine the length of the Modbus message based on the command type
         Select Case _CommandType
@@ -130,8 +130,8 @@ Public Class ModbusASCII
             Case ModbusFunction.PresetMultipleRegisters, ModbusFunction.ForceMultipleCoils
                 ' With 2 registers, 18 + 8 = 26 gives 27 characters, matching ':' + 12 bytes x 2 +
                 ' CR LF.
-                MessageLength = 18 + 4 * _RegisterQuanity
-                ReDim TempBuildArray(7 + 2 * _RegisterQuanity)
+                MessageLength = 18 + 2 * WriteByteCount()
+                ReDim TempBuildArray(7 + WriteByteCount())
         End Select
         'Resize the transmitted packet according to the length of the Modbus message
         ReDim _TransmittedPacket(MessageLength)
@@ -159,8 +159,14 @@ Public Class ModbusASCII
                 TempBuildArray(ByteLocation.RegisterByteLow) = Convert.ToByte(_Register - (_Register \ 256) * 256)
                 TempBuildArray(4) = Convert.ToByte(_RegisterQuanity \ 256)
                 TempBuildArray(5) = Convert.ToByte(_RegisterQuanity - (_RegisterQuanity \ 256) * 256)
-                ' The byte count is twice the quantity. Convert.ToByte throws above 127 registers.
-                TempBuildArray(6) = Convert.ToByte(_RegisterQuanity * 2)
+                ' The byte count is twice the quantity, or for coils one byte per eight.
+                TempBuildArray(6) = Convert.ToByte(WriteByteCount())
+                If _CommandType = ModbusFunction.ForceMultipleCoils Then
+                    For RegisterIndex = 0 To WriteByteCount() - 1
+                        TempBuildArray(RegisterIndex + 7) = Convert.ToByte(_WriteData(RegisterIndex))
+                    Next
+                    Exit Select
+                End If
                 For RegisterIndex = 0 To _RegisterQuanity - 1
                     TempBuildArray(RegisterIndex * 2 + 7) = Convert.ToByte(_WriteData(RegisterIndex) \ 256)
                     TempBuildArray(RegisterIndex * 2 + 8) = Convert.ToByte(_WriteData(RegisterIndex) - (_WriteData(RegisterIndex) \ 256) * 256)

@@ -128,7 +128,7 @@ Public Class ModbusRTU
             Case ModbusFunction.ForceMultipleCoils, ModbusFunction.PresetMultipleRegisters
                 ' With 2 registers, 8 + 4 = 12 gives 13 bytes: address, command, register,
                 ' quantity, count byte, 4 data bytes and the CRC.
-                MessageLength = 8 + 2 * _RegisterQuanity
+                MessageLength = 8 + WriteByteCount()
         End Select
 
         'Resize the transmitted packet according to the length of the Modbus message
@@ -163,8 +163,14 @@ Public Class ModbusRTU
                 _TransmittedPacket(ByteLocation.RegisterByteLow) = Convert.ToByte(_Register - (_Register \ 256) * 256)
                 _TransmittedPacket(4) = Convert.ToByte(_RegisterQuanity \ 256)
                 _TransmittedPacket(5) = Convert.ToByte(_RegisterQuanity - (_RegisterQuanity \ 256) * 256)
-                ' The byte count is twice the quantity. Convert.ToByte throws above 127 registers.
-                _TransmittedPacket(6) = Convert.ToByte(_RegisterQuanity * 2)
+                ' The byte count is twice the quantity, or for coils one byte per eight.
+                _TransmittedPacket(6) = Convert.ToByte(WriteByteCount())
+                If _CommandType = ModbusFunction.ForceMultipleCoils Then
+                    For RegisterIndex = 0 To WriteByteCount() - 1
+                        _TransmittedPacket(RegisterIndex + 7) = Convert.ToByte(_WriteData(RegisterIndex))
+                    Next
+                    Exit Select
+                End If
                 For RegisterIndex = 0 To _RegisterQuanity - 1
                     If _WriteData(RegisterIndex) < 0 Then
                         _WriteData(RegisterIndex) = _WriteData(RegisterIndex) + 65536

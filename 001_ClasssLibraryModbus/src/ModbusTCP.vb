@@ -53,7 +53,7 @@ Public Class ModbusTCP
     Protected Overrides Sub BuildModbusMessage()
         Dim i, n As Integer
 
-        Dim msgLength As Byte
+        Dim msgLength As Integer
 
         ' Determine message length
 
@@ -61,12 +61,11 @@ Public Class ModbusTCP
             Case ModbusFunction.ReadCoilStatus, ModbusFunction.ReadInputStatus, ModbusFunction.ReadHoldingRegisters, ModbusFunction.ReadInputRegisters, ModbusFunction.ForceSingleCoil, ModbusFunction.PresetSingleRegister, ModbusFunction.ReadExceptionStatus, ModbusFunction.Diagnostics
                 msgLength = 11
             Case ModbusFunction.PresetMultipleRegisters, ModbusFunction.ForceMultipleCoils
-                ' CByte limits the quantity to 121; a larger quantity throws OverflowException.
-                msgLength = CByte(12 + 2 * _RegisterQuanity)
+                msgLength = 12 + WriteByteCount()
         End Select
 
         ' ReDim takes an upper bound, so the frame is msgLength + 1 bytes: 12 for fixed-size
-        ' requests, 13 + 2 * quantity for multiple writes. Any other function code leaves
+        ' requests, 13 + the data bytes for multiple writes. Any other function code leaves
         ' msgLength at 0 and the header writes below run past a one-element array.
         ReDim Preserve _TransmittedPacket(msgLength)
         _TransmittedPacket(0) = 0
@@ -108,11 +107,17 @@ Public Class ModbusTCP
                 _TransmittedPacket(ByteLocation.RegisterByteHigh) = Convert.ToByte(_Register \ 256)
                 _TransmittedPacket(ByteLocation.RegisterByteLow) = Convert.ToByte(_Register - (_Register \ 256) * 256)
                 ' In this request, slots 10 and 11 hold the quantity. A byte count and two bytes
-                ' per value follow, for coils as well. _WriteData must hold at least
-                ' _RegisterQuanity entries.
+                ' per value follow, or the coils packed one byte per eight. _WriteData must hold
+                ' at least _RegisterQuanity entries, or one per byte for coils.
                 _TransmittedPacket(ByteLocation.WriteDataByteHigh) = Convert.ToByte(_RegisterQuanity \ 256)
                 _TransmittedPacket(ByteLocation.WriteDataByteLow) = Convert.ToByte(_RegisterQuanity - (_RegisterQuanity \ 256) * 256)
-                _TransmittedPacket(12) = Convert.ToByte(2 * _RegisterQuanity)
+                _TransmittedPacket(12) = Convert.ToByte(WriteByteCount())
+                If _CommandType = ModbusFunction.ForceMultipleCoils Then
+                    For i = 0 To WriteByteCount() - 1
+                        _TransmittedPacket(i + 13) = Convert.ToByte(_WriteData(i))
+                    Next i
+                    Exit Select
+                End If
                 For i = 0 To _RegisterQuanity - 1
                     _TransmittedPacket(2 * i + 13) = Convert.ToByte(_WriteData(i) \ 256)
                     _TransmittedPacket(i * 2 + 14) = Convert.ToByte(_WriteData(i) - (_WriteData(i) \ 256) * 256)
