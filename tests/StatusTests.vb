@@ -26,6 +26,35 @@ Public Class StatusTests
         Assert.Equal(New Integer() {4321}, Comms.ReadData)
     End Sub
 
+    ''' <summary>
+    ''' The reply comes after the one second that the ASCII reader waits between characters.
+    ''' </summary>
+    <Fact>
+    Public Sub AsciiWaitsItsResponseTimeoutForALateReply()
+        Using Line As New ScriptedLine
+            Dim Comms As Object = Connect("ASCII")
+            Comms.Port = 3
+            Comms.ResponseTimeout = 3
+            Comms.Register = 40
+            Comms.WriteData = New Integer() {17}
+            Line.Answer(17, 1500, Function(Request) Request)
+            Assert.Equal(0, CInt(Comms.ModbusTransaction(6)))
+            Assert.Equal(17, Comms.WriteResponse)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RtuNoiseInsteadOfReplyGivesCrcError()
+        Using Line As New ScriptedLine
+            Dim Comms As Object = Connect("RTU")
+            Comms.Port = 3
+            Comms.Register = 0
+            Comms.RegisterQuanity = 1
+            Line.Answer(8, 0, Function(Request) New Byte() {&H55})
+            Assert.Equal(2, CInt(Comms.ModbusTransaction(3)))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub TcpWithNothingListeningGivesConnectionError()
         Dim Comms As Object = Connect("TCP")

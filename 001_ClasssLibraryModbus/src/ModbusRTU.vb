@@ -301,8 +301,8 @@ Public Class ModbusRTU
         'Compute the CRC value and compare it to the CRC value in the packet
         CRCBytes = CalculateCRC(_ReceivedPacket)
         ' The CRC is compared before any field is trusted. A bad CRC leaves the address and data
-        ' unread.
-        If CRCBytes(0) = _ReceivedPacket(UBound(_ReceivedPacket) - 1) And CRCBytes(1) = _ReceivedPacket(UBound(_ReceivedPacket)) Then
+        ' unread, and a reply of one byte has no CRC to compare.
+        If UBound(_ReceivedPacket) > 0 AndAlso CRCBytes(0) = _ReceivedPacket(UBound(_ReceivedPacket) - 1) And CRCBytes(1) = _ReceivedPacket(UBound(_ReceivedPacket)) Then
 
             'If the CRC values are equal then compare the slave address in the packet with the sent slave address
             'and set the appropriate transaction success flag
@@ -366,11 +366,13 @@ Public Class ModbusRTU
     ''' <summary>
     ''' Character time is (data + stop + parity + 1 start bit) / baud. With 8 data bits, no parity
     ''' and a stop-bit value of 1 at 9600 baud, that is 10/9600, about 1.04 ms. _Baud is zero until
-    ''' Baud is set, so the result is infinite until then.
+    ''' Baud is set, and the default delay is kept until then.
     ''' </summary>
     Private Sub SetByteDelay()
 
         Dim ParityBit As Integer
+
+        If _Baud = 0 Then Exit Sub
 
         'Determine if a parity bit is used
         If _Parity = SerialCommPort.DataParity.Parity_None Then
@@ -390,7 +392,7 @@ Public Class ModbusRTU
     Private Function CalculateCRC(ByVal Packet() As Byte) As Byte()
 
         Dim BitIndex As Integer
-        Dim ByteIndex As Byte
+        Dim ByteIndex As Integer
         Dim CRCWord As Integer
         Dim CRCBytes(1) As Byte
 
@@ -398,7 +400,7 @@ Public Class ModbusRTU
         CRCWord = &HFFFF
 
         'Sum bytes until the last two CRC bytes are omitted
-        For ByteIndex = 0 To CType(UBound(Packet) - 2, Byte)
+        For ByteIndex = 0 To UBound(Packet) - 2
 
             'Exclusive or the byte with the CRC value
             CRCWord = CRCWord Xor Convert.ToInt32(Packet(ByteIndex))
