@@ -37,6 +37,9 @@ Public Class FormTests
         Item("tbRegisterQuanity").Text = "2"
         Click("ButtonRead")
         Assert.Equal("7 800 ", Item("tbReceivedData").Text)
+        Item("tbWriteValue").Text = "9"
+        Click("ButtonWrite")
+        Assert.Equal("Write Successful", Item("tbReceivedData").Text)
     End Sub
 
     <Fact>
@@ -63,6 +66,9 @@ Public Class FormTests
         Item("tbRegisterQuanity").Text = "3"
         Click("ButtonRead")
         Assert.Equal("1 2 3 ", Item("tbReceivedData").Text)
+        Item("tbWriteValue").Text = "9"
+        Click("ButtonWrite")
+        Assert.Equal("Write Successful", Item("tbReceivedData").Text)
     End Sub
 
     <Fact>

@@ -40,7 +40,6 @@ Public Class Form1
         Dim i As Integer
         Dim iFirst As Integer
         Dim iLast As Integer
-        ButtonRead.Enabled = False
         tbReceivedData.Text = ""
         tbTranspack.Text = ""
         tbRecvPack.Text = ""
@@ -60,6 +59,7 @@ Public Class Form1
                     ReDim Comms1.WriteData(0)
                     Comms1.WriteData(0) = Convert.ToInt32(tbWriteValue.Text)
                 End With
+                ButtonRead.Enabled = False
                 Success = Comms1.ModbusTransaction(6)
                 ' A return of 0 is the successful case, and 3 is the case where the device's
                 ' exception response is shown. Both cases keep the sent and received packets so
@@ -92,6 +92,7 @@ Public Class Form1
                     ReDim Comms2.WriteData(0)
                     Comms2.WriteData(0) = Convert.ToInt32(tbWriteValue.Text)
                 End With
+                ButtonRead.Enabled = False
                 Success = Comms2.ModbusTransaction(6)
                 Select Case Success
                     Case 0 'Successful
@@ -123,6 +124,7 @@ Public Class Form1
                     ReDim Comms3.WriteData(0)
                     Comms3.WriteData(0) = Convert.ToInt32(tbWriteValue.Text)
                 End With
+                ButtonRead.Enabled = False
                 Success = Comms3.ModbusTransaction(6)
                 Select Case Success
                     Case 0 'Successful
@@ -170,7 +172,6 @@ Public Class Form1
         Dim i As Integer
         Dim iFirst As Integer
         Dim iLast As Integer
-        ButtonRead.Enabled = False
         tbReceivedData.Text = ""
         tbTranspack.Text = ""
         tbRecvPack.Text = ""
@@ -185,6 +186,7 @@ Public Class Form1
                     .Register = Convert.ToInt32(tbRegister.Text)
                     .RegisterQuanity = Convert.ToInt32(tbRegisterQuanity.Text)
                 End With
+                ButtonRead.Enabled = False
                 Success = Comms1.ModbusTransaction(3)
                 Select Case Success
                     Case 0 'Successful
@@ -214,6 +216,7 @@ Public Class Form1
                     .Register = Convert.ToInt32(tbRegister.Text)
                     .RegisterQuanity = Convert.ToInt32(tbRegisterQuanity.Text)
                 End With
+                ButtonRead.Enabled = False
                 Success = Comms2.ModbusTransaction(3)
                 Select Case Success
                     Case 0 'Successful
@@ -242,6 +245,7 @@ Public Class Form1
                     .Register = Convert.ToInt32(tbRegister.Text)
                     .RegisterQuanity = Convert.ToInt32(tbRegisterQuanity.Text)
                 End With
+                ButtonRead.Enabled = False
                 Success = Comms3.ModbusTransaction(3)
                 Select Case Success
                     Case 0 'Successful
