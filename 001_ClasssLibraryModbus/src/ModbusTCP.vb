@@ -155,8 +155,8 @@ Public Class ModbusTCP
 
         MbTcp = New MyTcpClient
         ' Read blocks up to this limit, so the deadline below is only checked between bytes. A
-        ' silent device ends in the IOException caught below after 10 s, not after _MbTcpTimeout.
-        MbTcp.ReceiveTimeout = 10000
+        ' silent device ends in the IOException caught below after _MbTcpTimeout.
+        MbTcp.ReceiveTimeout = CInt(_MbTcpTimeout * 1000)
         MbTcp.SendTimeout = 10000
         Try
             MbTcp.Connect(_IpAddress, _TcpPort)
