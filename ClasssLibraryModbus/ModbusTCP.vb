@@ -7,12 +7,12 @@ Public Class ModbusTCP
     Inherits Modbus
 #Region " Class Members"
     ' Class Enums ----------------------------------------------------
+    ''' <summary>
+    ''' Offsets into the frame: bytes 0 to 5 are the MBAP header (transaction id, protocol id,
+    ''' length), 6 is the unit address and 7 the function code. Request and reply fields share
+    ''' values where they use the same slot in different frame types.
+    ''' </summary>
     Public Enum ByteLocation As Byte
-        ''' <summary>
-        ''' Offsets into the frame: bytes 0 to 5 are the MBAP header (transaction id, protocol id,
-        ''' length), 6 is the unit address and 7 the function code. Request and reply fields share
-        ''' values where they use the same slot in different frame types.
-        ''' </summary>
         AddressByte = 6
         CommandByte = 7
         RegisterByteHigh = 8
@@ -51,7 +51,7 @@ Public Class ModbusTCP
 
     ' Modbus Protocol Modules ----------------------------------------
     Protected Overrides Sub BuildModbusMessage()
-        Dim i, n As Integer
+        Dim i As Integer
 
         Dim msgLength As Integer
 
@@ -85,15 +85,15 @@ Public Class ModbusTCP
         ' The length counts the bytes after byte 5. Example: writing 3 registers gives msgLength
         ' 18, a 19-byte frame and a length of 13.
         _TransmittedPacket(5) = CByte(msgLength - 5)
-        _TransmittedPacket(6) = Convert.ToByte(_Address)
-        _TransmittedPacket(7) = _CommandType
+        _TransmittedPacket(ByteLocation.AddressByte) = Convert.ToByte(_Address)
+        _TransmittedPacket(ByteLocation.CommandByte) = _CommandType
 
         Select Case _CommandType
             Case ModbusFunction.ReadCoilStatus, ModbusFunction.ReadInputStatus, ModbusFunction.ReadHoldingRegisters, ModbusFunction.ReadInputRegisters
                 ' Big-endian split: 1000 becomes 3 and 232. Values outside 0 to 65535 make
                 ' Convert.ToByte throw OverflowException.
-                _TransmittedPacket(8) = Convert.ToByte(_Register \ 256)
-                _TransmittedPacket(9) = Convert.ToByte(_Register - (_Register \ 256) * 256)
+                _TransmittedPacket(ByteLocation.RegisterByteHigh) = Convert.ToByte(_Register \ 256)
+                _TransmittedPacket(ByteLocation.RegisterByteLow) = Convert.ToByte(_Register - (_Register \ 256) * 256)
                 _TransmittedPacket(10) = Convert.ToByte(_RegisterQuanity \ 256)
                 _TransmittedPacket(11) = Convert.ToByte(_RegisterQuanity - (_RegisterQuanity \ 256) * 256)
 
@@ -142,8 +142,6 @@ Public Class ModbusTCP
         Dim TempReceivedAsmPacket(300) As Byte
         nMbTcpDesiredNumberOfBytes = -1
         nMbTcpNumberOfBytesRead = 0
-        Dim MbTcpTimeout As Double
-        MbTcpTimeout = _MbTcpTimeout
         Dim TempReceivedAsmPacketNumber As Integer
         TempReceivedAsmPacketNumber = -1
 
@@ -167,7 +165,7 @@ Public Class ModbusTCP
             ' dialog. Both report status 6.
             _ErrorMessageText = Convert.ToString(ex)
             MbTcp.Close()
-            _TransactionSuccess = 6
+            _TransactionSuccess = TransactionSuccessError.TcpConnectionError
             Return
         End Try
 
@@ -180,7 +178,7 @@ Public Class ModbusTCP
                 ' _MbTcpTimeout controls how long to wait for a response before giving up
                 Dim SecondsToWaitForTimeout As Double
                 Dim DesiredTime As Double
-                SecondsToWaitForTimeout = GetCurrentTime(DesiredTime) + MbTcpTimeout
+                SecondsToWaitForTimeout = GetCurrentTime(DesiredTime) + _MbTcpTimeout
                 While GetCurrentTime(DesiredTime) < SecondsToWaitForTimeout And nMbTcpNumberOfBytesRead <> nMbTcpDesiredNumberOfBytes
                     ' Reading one byte at a time lets the loop stop exactly at the frame end. If
                     ' the peer closes, Read returns 0 and the loop runs until the deadline,
@@ -195,7 +193,7 @@ Public Class ModbusTCP
                         ' Byte 5 is the low byte of the MBAP length, which counts the bytes after
                         ' it. A length of 7 means a 13-byte frame. Byte 4 is ignored, so frames
                         ' are at most 261 bytes, within the 301-byte buffer.
-                        nMbTcpDesiredNumberOfBytes = CInt(TempReceivedAsmPacket(5)) + 6
+                        nMbTcpDesiredNumberOfBytes = TempReceivedAsmPacket(5) + 6
                     End If
                 End While
 
@@ -207,9 +205,9 @@ Public Class ModbusTCP
                     _ReceivedPacket = TempReceivedAsmPacket
                     ' Status codes: 0 complete reply, 1 short or missing reply, 3 device
                     ' exception, 4 wrong unit address, 6 connection or stream error.
-                    _TransactionSuccess = 0
+                    _TransactionSuccess = TransactionSuccessError.NoError
                 Else
-                    _TransactionSuccess = 1
+                    _TransactionSuccess = TransactionSuccessError.NoResponseTimeoutError
                 End If
             Else
                 If Not MbTcpnetworkStream.CanRead Then
@@ -227,7 +225,7 @@ Public Class ModbusTCP
             MessageBox.Show(Convert.ToString(ex))
             MbTcp.Close()
             MbTcpnetworkStream.Close()
-            _TransactionSuccess = 6
+            _TransactionSuccess = TransactionSuccessError.TcpConnectionError
 
         End Try
 
@@ -236,18 +234,18 @@ Public Class ModbusTCP
     Protected Overrides Sub DecodeModbusMessage()
 
         Dim i, nMbTcpReadDataLength, nMbTcpReadDataLocation As Integer
-        Dim nMbTcpReadDataIndexValue, nmbTcpDesiredNumberOfBytes As Integer
+        Dim nMbTcpReadDataIndexValue As Integer
         ReDim _ReadData(0)
         ' -99999 marks that no value was decoded.
         _ReadData(0) = -99999
 
         If Not HasReceivedByte(ByteLocation.CommandByte) Then
-            _TransactionSuccess = 1
+            _TransactionSuccess = TransactionSuccessError.NoResponseTimeoutError
             Return
         End If
 
-        If _ReceivedPacket(6) <> _Address Then
-            _TransactionSuccess = 4
+        If _ReceivedPacket(ByteLocation.AddressByte) <> _Address Then
+            _TransactionSuccess = TransactionSuccessError.IncorrectAddressError
             Return
         End If
 
@@ -257,38 +255,38 @@ Public Class ModbusTCP
             ' Process a normal response
             Select Case _ReceivedPacket(ByteLocation.CommandByte)
                 Case ModbusFunction.ReadCoilStatus, ModbusFunction.ReadInputStatus
-                    nMbTcpReadDataLocation = 9
+                    nMbTcpReadDataLocation = ByteLocation.FirstReadDataByte
                     If Not HasReceivedByte(ByteLocation.ReadDataByteCount) Then
-                        _TransactionSuccess = 1
+                        _TransactionSuccess = TransactionSuccessError.NoResponseTimeoutError
                         Return
                     End If
                     ' Coil bits stay packed, one _ReadData entry per byte. A byte count of 2 means
                     ' data bytes 9 to 10.
                     nMbTcpReadDataLength = _ReceivedPacket(ByteLocation.ReadDataByteCount) + nMbTcpReadDataLocation - 1
                     If Not HasReceivedByte(nMbTcpReadDataLength) Then
-                        _TransactionSuccess = 1
+                        _TransactionSuccess = TransactionSuccessError.NoResponseTimeoutError
                         Return
                     End If
-                    For nMbTcpReadDataIndexValue = CInt(nMbTcpReadDataLocation) To nMbTcpReadDataLength
+                    For nMbTcpReadDataIndexValue = nMbTcpReadDataLocation To nMbTcpReadDataLength
                         ReDim Preserve _ReadData(i)
                         _ReadData(i) = _ReceivedPacket(nMbTcpReadDataIndexValue)
                         i += 1
                     Next nMbTcpReadDataIndexValue
 
                 Case ModbusFunction.ReadInputRegisters, ModbusFunction.ReadHoldingRegisters
-                    nMbTcpReadDataLocation = 9
+                    nMbTcpReadDataLocation = ByteLocation.FirstReadDataByte
                     If Not HasReceivedByte(ByteLocation.ReadDataByteCount) Then
-                        _TransactionSuccess = 1
+                        _TransactionSuccess = TransactionSuccessError.NoResponseTimeoutError
                         Return
                     End If
                     ' The last data index is count + 8. A count of 4 gives 12, read as pairs at 9
                     ' and 11.
-                    nMbTcpReadDataLength = CShort(Convert.ToInt16(_ReceivedPacket(ByteLocation.ReadDataByteCount)) + nMbTcpReadDataLocation - 1)
+                    nMbTcpReadDataLength = _ReceivedPacket(ByteLocation.ReadDataByteCount) + nMbTcpReadDataLocation - 1
                     ' Adding count Mod 2 makes an odd count still cover the second byte of the
                     ' last pair. A count of 3 ends at index 11, but the pair starting there needs
                     ' index 12.
                     If Not HasReceivedByte(nMbTcpReadDataLength + (_ReceivedPacket(ByteLocation.ReadDataByteCount) Mod 2)) Then
-                        _TransactionSuccess = 1
+                        _TransactionSuccess = TransactionSuccessError.NoResponseTimeoutError
                         Return
                     End If
                     For nMbTcpReadDataIndexValue = nMbTcpReadDataLocation To nMbTcpReadDataLength Step +2
@@ -301,7 +299,7 @@ Public Class ModbusTCP
 
                 Case ModbusFunction.ForceSingleCoil, ModbusFunction.PresetSingleRegister
                     If Not HasReceivedByte(ByteLocation.WriteDataByteLow) Then
-                        _TransactionSuccess = 1
+                        _TransactionSuccess = TransactionSuccessError.NoResponseTimeoutError
                         Return
                     End If
                     _WriteResponse = _ReceivedPacket(ByteLocation.WriteDataByteHigh) * 256 + _ReceivedPacket(ByteLocation.WriteDataByteLow)
@@ -311,25 +309,25 @@ Public Class ModbusTCP
 
                 Case ModbusFunction.ForceMultipleCoils, ModbusFunction.PresetMultipleRegisters
                     If Not HasReceivedByte(ByteLocation.WriteDataByteLow) Then
-                        _TransactionSuccess = 1
+                        _TransactionSuccess = TransactionSuccessError.NoResponseTimeoutError
                         Return
                     End If
                     _WriteResponse = _ReceivedPacket(ByteLocation.WriteDataByteHigh) * 256 + _ReceivedPacket(ByteLocation.WriteDataByteLow)
 
                 Case ModbusFunction.Diagnostics
                     If Not HasReceivedByte(ByteLocation.WriteDataByteLow) Then
-                        _TransactionSuccess = 1
+                        _TransactionSuccess = TransactionSuccessError.NoResponseTimeoutError
                         Return
                     End If
                     _DiagnosticResponse = _ReceivedPacket(ByteLocation.WriteDataByteHigh) * 256 + _ReceivedPacket(ByteLocation.WriteDataByteLow)
             End Select
         Else
             If Not HasReceivedByte(ByteLocation.ExceptionByte) Then
-                _TransactionSuccess = 1
+                _TransactionSuccess = TransactionSuccessError.NoResponseTimeoutError
                 Return
             End If
             _ExceptionResponse = _ReceivedPacket(ByteLocation.ExceptionByte)
-            _TransactionSuccess = 3
+            _TransactionSuccess = TransactionSuccessError.ExceptionError
         End If
 
     End Sub
