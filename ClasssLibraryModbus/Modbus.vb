@@ -231,13 +231,13 @@ Public MustInherit Class Modbus
     ''' Order matters: the status is reset to 0 before each run, so a failure from Build or
     ''' Transceive stops the decode and is not masked by an earlier result.
     ''' </summary>
-    Private Sub _ModbusTransaction(ByVal _Commmand As Byte)
+    Private Sub _ModbusTransaction(ByVal Command As Byte)
         'Address and register validations were carried out by the property definitions above.
-        _CommandType = _Commmand
-        _TransactionSuccess = 0
+        _CommandType = Command
+        _TransactionSuccess = TransactionSuccessError.NoError
         BuildModbusMessage()
         TransceiveModbusMessage()
-        If _TransactionSuccess <> 0 Then Exit Sub
+        If _TransactionSuccess <> TransactionSuccessError.NoError Then Exit Sub
         DecodeModbusMessage()
     End Sub
 End Class

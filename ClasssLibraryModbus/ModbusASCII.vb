@@ -121,7 +121,7 @@ Public Class ModbusASCII
         Dim TempBuildArray() As Byte
         'Determine the length of the Modbus message based on the command type
         Select Case _CommandType
-            Case ModbusFunction.ForceSingleCoil, ModbusFunction.PreSetSingleRegister, ModbusFunction.ReadCoilStatus, ModbusFunction.ReadInputStatus, ModbusFunction.ReadHoldingRegisters, ModbusFunction.ReadInputRegisters, 7, ModbusFunction.Diagnostics
+            Case ModbusFunction.ForceSingleCoil, ModbusFunction.PreSetSingleRegister, ModbusFunction.ReadCoilStatus, ModbusFunction.ReadInputStatus, ModbusFunction.ReadHoldingRegisters, ModbusFunction.ReadInputRegisters, ModbusFunction.ReadExceptionStatus, ModbusFunction.Diagnostics
                 ' This gives 17 characters: ':' plus 7 bytes as 14 hex characters, plus CR LF.
                 MessageLength = 16
                 ' Seven binary bytes: address, command, four data bytes and the LRC in the last
@@ -172,10 +172,10 @@ Public Class ModbusASCII
                     TempBuildArray(RegisterIndex * 2 + 8) = Convert.ToByte(_WriteData(RegisterIndex) - (_WriteData(RegisterIndex) \ 256) * 256)
                 Next
             Case ModbusFunction.Diagnostics
-                TempBuildArray(2) = Convert.ToByte(_SubFunction \ 256)
-                TempBuildArray(3) = Convert.ToByte(_SubFunction - (_SubFunction \ 256) * 256)
-                TempBuildArray(4) = Convert.ToByte(_WriteData(0) \ 256)
-                TempBuildArray(5) = Convert.ToByte(_WriteData(0) - (_WriteData(0) \ 256) * 256)
+                TempBuildArray(ByteLocation.RegisterByteHigh) = Convert.ToByte(_SubFunction \ 256)
+                TempBuildArray(ByteLocation.RegisterByteLow) = Convert.ToByte(_SubFunction - (_SubFunction \ 256) * 256)
+                TempBuildArray(ByteLocation.WriteDataByteHigh) = Convert.ToByte(_WriteData(0) \ 256)
+                TempBuildArray(ByteLocation.WriteDataByteLow) = Convert.ToByte(_WriteData(0) - (_WriteData(0) \ 256) * 256)
         End Select
         'Compute the LRC value and add the LRC to the transmitted Modbus packet
         TempBuildArray(TempBuildArray.Length - 1) = CalculateLRC(TempBuildArray)
@@ -366,16 +366,13 @@ Public Class ModbusASCII
     ''' &amp;H0A gives "0" and "A".
     ''' </summary>
     Private Function GetAsciiBytes(ByVal character As Byte, ByVal BytePosition As Byte) As Byte
-        Dim tempByte As Byte
         Dim TempStr As String
         Select Case BytePosition
             Case Character1.HighByte
-                tempByte = character
-                TempStr = HexByte(tempByte)
+                TempStr = HexByte(character)
                 Return CByte(Asc(Mid(TempStr, 1, 1)))
             Case Character1.LowByte
-                tempByte = character
-                TempStr = HexByte(tempByte)
+                TempStr = HexByte(character)
                 Return CByte(Asc(Mid(TempStr, 2, 1)))
         End Select
     End Function
@@ -410,7 +407,7 @@ Public Class ModbusASCII
     ''' </summary>
     Private Function HexByte(ByVal character As Byte) As String
         Dim HexStr As String
-        HexStr = Convert.ToString(Hex(character))
+        HexStr = Hex(character)
         If HexStr.Length <> 2 Then
             HexStr = "0" + HexStr
         End If

@@ -115,13 +115,12 @@ Public Class ModbusRTU
         End Set
     End Property
     Protected Overrides Sub BuildModbusMessage()
-        Dim PacketLocation As Byte
         Dim MessageLength As Byte
         Dim RegisterIndex As Integer
         Dim CRCBytes(1) As Byte
         'Determine the length of the Modbus message based on the command type
         Select Case _CommandType
-            Case ModbusFunction.ForceSingleCoil, ModbusFunction.PreSetSingleRegister, ModbusFunction.ReadCoilStatus, ModbusFunction.ReadInputStatus, ModbusFunction.ReadHoldingRegisters, ModbusFunction.ReadInputRegisters, 7, ModbusFunction.Diagnostics
+            Case ModbusFunction.ForceSingleCoil, ModbusFunction.PreSetSingleRegister, ModbusFunction.ReadCoilStatus, ModbusFunction.ReadInputStatus, ModbusFunction.ReadHoldingRegisters, ModbusFunction.ReadInputRegisters, ModbusFunction.ReadExceptionStatus, ModbusFunction.Diagnostics
                 ' ReDim takes an upper bound, so 7 gives 8 bytes: address, command, four data
                 ' bytes and two CRC bytes.
                 MessageLength = 7
@@ -179,13 +178,13 @@ Public Class ModbusRTU
                     _TransmittedPacket(RegisterIndex * 2 + 8) = Convert.ToByte(_WriteData(RegisterIndex) - (_WriteData(RegisterIndex) \ 256) * 256)
                 Next
             Case ModbusFunction.Diagnostics
-                _TransmittedPacket(2) = Convert.ToByte(_SubFunction \ 256)
-                _TransmittedPacket(3) = Convert.ToByte(_SubFunction - (_SubFunction \ 256) * 256)
+                _TransmittedPacket(ByteLocation.RegisterByteHigh) = Convert.ToByte(_SubFunction \ 256)
+                _TransmittedPacket(ByteLocation.RegisterByteLow) = Convert.ToByte(_SubFunction - (_SubFunction \ 256) * 256)
                 If _WriteData(0) < 0 Then
                     _WriteData(0) = _WriteData(0) + 65536
                 End If
-                _TransmittedPacket(4) = Convert.ToByte(_WriteData(0) \ 256)
-                _TransmittedPacket(5) = Convert.ToByte(_WriteData(0) - (_WriteData(0) \ 256) * 256)
+                _TransmittedPacket(ByteLocation.WriteDataByteHigh) = Convert.ToByte(_WriteData(0) \ 256)
+                _TransmittedPacket(ByteLocation.WriteDataByteLow) = Convert.ToByte(_WriteData(0) - (_WriteData(0) \ 256) * 256)
         End Select
 
         'Compute the CRC value and add the CRC to the transmitted Modbus packet
