@@ -60,13 +60,13 @@ Public Class Form1
                     Comms1.WriteData(0) = Convert.ToInt32(tbWriteValue.Text)
                 End With
                 ButtonRead.Enabled = False
-                Success = Comms1.ModbusTransaction(6)
+                Success = Comms1.ModbusTransaction(ClasssLibraryModbus.Modbus.ModbusFunction.PreSetSingleRegister)
                 ' A return of 0 is the successful case, and 3 is the case where the device's
                 ' exception response is shown. Both cases keep the sent and received packets so
                 ' their bytes can be listed below. Any other value is reported in a message box,
                 ' and the handler exits before the packet listing.
                 Select Case Success
-                    Case 0 'Successful
+                    Case ClasssLibraryModbus.Modbus.TransactionSuccessError.NoError
                         ReDim TranPacket(Comms1.TransmittedPacket.Length - 1)
                         TranPacket = Comms1.TransmittedPacket
                         ReDim RecvPacket(Comms1.ReceivedPacket.Length - 1)
@@ -74,7 +74,7 @@ Public Class Form1
                         If TranPacket.SequenceEqual(RecvPacket) Then
                             tbReceivedData.Text = "Write Successful"
                         End If
-                    Case 3
+                    Case ClasssLibraryModbus.Modbus.TransactionSuccessError.ExceptionError
                         ReDim TranPacket(Comms1.TransmittedPacket.Length - 1)
                         TranPacket = Comms1.TransmittedPacket
                         ReDim RecvPacket(Comms1.ReceivedPacket.Length - 1)
@@ -93,9 +93,9 @@ Public Class Form1
                     Comms2.WriteData(0) = Convert.ToInt32(tbWriteValue.Text)
                 End With
                 ButtonRead.Enabled = False
-                Success = Comms2.ModbusTransaction(6)
+                Success = Comms2.ModbusTransaction(ClasssLibraryModbus.Modbus.ModbusFunction.PreSetSingleRegister)
                 Select Case Success
-                    Case 0 'Successful
+                    Case ClasssLibraryModbus.Modbus.TransactionSuccessError.NoError
                         ReDim TranPacket(Comms2.TransmittedPacket.Length - 1)
                         TranPacket = Comms2.TransmittedPacket
                         ReDim RecvPacket(Comms2.ReceivedPacket.Length - 1)
@@ -103,7 +103,7 @@ Public Class Form1
                         If TranPacket.SequenceEqual(RecvPacket) Then
                             tbReceivedData.Text = "Write Successful"
                         End If
-                    Case 3
+                    Case ClasssLibraryModbus.Modbus.TransactionSuccessError.ExceptionError
                         ReDim TranPacket(Comms2.TransmittedPacket.Length - 1)
                         TranPacket = Comms2.TransmittedPacket
                         ReDim RecvPacket(Comms2.ReceivedPacket.Length - 1)
@@ -125,9 +125,9 @@ Public Class Form1
                     Comms3.WriteData(0) = Convert.ToInt32(tbWriteValue.Text)
                 End With
                 ButtonRead.Enabled = False
-                Success = Comms3.ModbusTransaction(6)
+                Success = Comms3.ModbusTransaction(ClasssLibraryModbus.Modbus.ModbusFunction.PreSetSingleRegister)
                 Select Case Success
-                    Case 0 'Successful
+                    Case ClasssLibraryModbus.Modbus.TransactionSuccessError.NoError
                         ReDim TranPacket(Comms3.TransmittedPacket.Length - 1)
                         TranPacket = Comms3.TransmittedPacket
                         ReDim RecvPacket(Comms3.ReceivedPacket.Length - 1)
@@ -135,7 +135,7 @@ Public Class Form1
                         If TranPacket.SequenceEqual(RecvPacket) Then
                             tbReceivedData.Text = "Write Successful"
                         End If
-                    Case 3
+                    Case ClasssLibraryModbus.Modbus.TransactionSuccessError.ExceptionError
                         ReDim TranPacket(Comms3.TransmittedPacket.Length - 1)
                         TranPacket = Comms3.TransmittedPacket
                         ReDim RecvPacket(Comms3.ReceivedPacket.Length - 1)
@@ -187,9 +187,9 @@ Public Class Form1
                     .RegisterQuanity = Convert.ToInt32(tbRegisterQuanity.Text)
                 End With
                 ButtonRead.Enabled = False
-                Success = Comms1.ModbusTransaction(3)
+                Success = Comms1.ModbusTransaction(ClasssLibraryModbus.Modbus.ModbusFunction.ReadHoldingRegisters)
                 Select Case Success
-                    Case 0 'Successful
+                    Case ClasssLibraryModbus.Modbus.TransactionSuccessError.NoError
                         ReDim TranPacket(Comms1.TransmittedPacket.Length - 1)
                         TranPacket = Comms1.TransmittedPacket
                         ReDim RecvPacket(Comms1.ReceivedPacket.Length - 1)
@@ -199,7 +199,7 @@ Public Class Form1
                         For i = 0 To UBound(Comms1.ReadData)
                             tbReceivedData.Text = tbReceivedData.Text & CStr(Comms1.ReadData(i)) & " "
                         Next
-                    Case 3
+                    Case ClasssLibraryModbus.Modbus.TransactionSuccessError.ExceptionError
                         ReDim TranPacket(Comms1.TransmittedPacket.Length - 1)
                         TranPacket = Comms1.TransmittedPacket
                         ReDim RecvPacket(Comms1.ReceivedPacket.Length - 1)
@@ -217,9 +217,9 @@ Public Class Form1
                     .RegisterQuanity = Convert.ToInt32(tbRegisterQuanity.Text)
                 End With
                 ButtonRead.Enabled = False
-                Success = Comms2.ModbusTransaction(3)
+                Success = Comms2.ModbusTransaction(ClasssLibraryModbus.Modbus.ModbusFunction.ReadHoldingRegisters)
                 Select Case Success
-                    Case 0 'Successful
+                    Case ClasssLibraryModbus.Modbus.TransactionSuccessError.NoError
                         ReDim TranPacket(Comms2.TransmittedPacket.Length - 1)
                         TranPacket = Comms2.TransmittedPacket
                         ReDim RecvPacket(Comms2.ReceivedPacket.Length - 1)
@@ -227,7 +227,7 @@ Public Class Form1
                         For i = 0 To UBound(Comms2.ReadData)
                             tbReceivedData.Text = tbReceivedData.Text & CStr(Comms2.ReadData(i)) & " "
                         Next
-                    Case 3
+                    Case ClasssLibraryModbus.Modbus.TransactionSuccessError.ExceptionError
                         ReDim TranPacket(Comms2.TransmittedPacket.Length - 1)
                         TranPacket = Comms2.TransmittedPacket
                         ReDim RecvPacket(Comms2.ReceivedPacket.Length - 1)
@@ -246,9 +246,9 @@ Public Class Form1
                     .RegisterQuanity = Convert.ToInt32(tbRegisterQuanity.Text)
                 End With
                 ButtonRead.Enabled = False
-                Success = Comms3.ModbusTransaction(3)
+                Success = Comms3.ModbusTransaction(ClasssLibraryModbus.Modbus.ModbusFunction.ReadHoldingRegisters)
                 Select Case Success
-                    Case 0 'Successful
+                    Case ClasssLibraryModbus.Modbus.TransactionSuccessError.NoError
                         ReDim TranPacket(Comms3.TransmittedPacket.Length - 1)
                         TranPacket = Comms3.TransmittedPacket
                         ReDim RecvPacket(Comms3.ReceivedPacket.Length - 1)
@@ -256,7 +256,7 @@ Public Class Form1
                         For i = 0 To UBound(Comms3.ReadData)
                             tbReceivedData.Text = tbReceivedData.Text & CStr(Comms3.ReadData(i)) & " "
                         Next
-                    Case 3
+                    Case ClasssLibraryModbus.Modbus.TransactionSuccessError.ExceptionError
                         ReDim TranPacket(Comms3.TransmittedPacket.Length - 1)
                         TranPacket = Comms3.TransmittedPacket
                         ReDim RecvPacket(Comms3.ReceivedPacket.Length - 1)
